@@ -213,7 +213,7 @@ Class MainWindow
         Dim result As Double = wpfpoints
         Try
             Dim f As Double = 0
-            If wpfdirection = "X" Then
+            If wpfdirection = "x" Then
                 f = wpfpoints * System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width /
                     System.Windows.SystemParameters.WorkArea.Width
                 result = f
