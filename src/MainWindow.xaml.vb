@@ -269,9 +269,8 @@ Class MainWindow
                 progress_dir.Value = 0
                 System.Windows.Forms.Application.DoEvents()
                 For Each assfile As String In Directory.GetFiles(txt_source.Text, "*.ass")
-                    ' This check is case-sensitive. A name the pattern matched with an uppercase
-                    ' extension is skipped here and not counted.
-                    If assfile.Contains(".ass") Then
+                    ' This check ignores case, like the pattern does on Windows.
+                    If assfile.ToUpper.Contains(".ASS") Then
                         progress_dir.Value += 1
                         count_asswork += 1
                         If Not assfile = "" Then
@@ -447,22 +446,21 @@ Class MainWindow
                                     content_new = outstring.ToString
                                     'testing the new targetpath
                                     If Not txt_target.Text = "" Then
-                                        ' The output name replaces every ".ass" with ".srt",
-                                        ' case-sensitive. In the fallback the replace runs on the
-                                        ' full path, folder names included. A missing target
+                                        ' The output name replaces every ".ass" of the file name
+                                        ' with ".srt", in any case. A missing target
                                         ' folder is not created; the file is written beside the
                                         ' source instead. WriteAllText overwrites an existing
                                         ' file, and Encoding.UTF8 writes a byte order mark.
                                         If Directory.Exists(txt_target.Text) Then
                                             'testing successfull
-                                            File.WriteAllText(txt_target.Text & "\" & Path.GetFileName(assfile).Replace(".ass", ".srt"), content_new, System.Text.Encoding.UTF8)
+                                            File.WriteAllText(txt_target.Text & "\" & Replace(Path.GetFileName(assfile), ".ass", ".srt", 1, -1, CompareMethod.Text), content_new, System.Text.Encoding.UTF8)
                                         Else
                                             'use original path
-                                            File.WriteAllText(Replace(assfile, ".ass", ".srt"), content_new, System.Text.Encoding.UTF8)
+                                            File.WriteAllText(Path.Combine(Path.GetDirectoryName(assfile), Replace(Path.GetFileName(assfile), ".ass", ".srt", 1, -1, CompareMethod.Text)), content_new, System.Text.Encoding.UTF8)
                                         End If
                                     Else
                                         'use original path
-                                        File.WriteAllText(Replace(assfile, ".ass", ".srt"), content_new, System.Text.Encoding.UTF8)
+                                        File.WriteAllText(Path.Combine(Path.GetDirectoryName(assfile), Replace(Path.GetFileName(assfile), ".ass", ".srt", 1, -1, CompareMethod.Text)), content_new, System.Text.Encoding.UTF8)
                                     End If
                                 End If
                             End If
