@@ -444,6 +444,7 @@ Class MainWindow
                                 ' A file without usable Dialogue lines produces no output file.
                                 If outstring.Length > 0 Then
                                     content_new = outstring.ToString
+                                    Dim srt_name As String = Replace(Path.GetFileName(assfile), ".ass", ".srt", 1, -1, CompareMethod.Text)
                                     'testing the new targetpath
                                     If Not txt_target.Text = "" Then
                                         ' The output name replaces every ".ass" of the file name
@@ -453,14 +454,14 @@ Class MainWindow
                                         ' file, and Encoding.UTF8 writes a byte order mark.
                                         If Directory.Exists(txt_target.Text) Then
                                             'testing successfull
-                                            File.WriteAllText(txt_target.Text & "\" & Replace(Path.GetFileName(assfile), ".ass", ".srt", 1, -1, CompareMethod.Text), content_new, System.Text.Encoding.UTF8)
+                                            File.WriteAllText(txt_target.Text & "\" & srt_name, content_new, System.Text.Encoding.UTF8)
                                         Else
                                             'use original path
-                                            File.WriteAllText(Path.Combine(Path.GetDirectoryName(assfile), Replace(Path.GetFileName(assfile), ".ass", ".srt", 1, -1, CompareMethod.Text)), content_new, System.Text.Encoding.UTF8)
+                                            File.WriteAllText(Path.Combine(Path.GetDirectoryName(assfile), srt_name), content_new, System.Text.Encoding.UTF8)
                                         End If
                                     Else
                                         'use original path
-                                        File.WriteAllText(Path.Combine(Path.GetDirectoryName(assfile), Replace(Path.GetFileName(assfile), ".ass", ".srt", 1, -1, CompareMethod.Text)), content_new, System.Text.Encoding.UTF8)
+                                        File.WriteAllText(Path.Combine(Path.GetDirectoryName(assfile), srt_name), content_new, System.Text.Encoding.UTF8)
                                     End If
                                 End If
                             End If
