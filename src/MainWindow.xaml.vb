@@ -309,7 +309,7 @@ Class MainWindow
                                             co += 1
                                             If co <= 9 Then
                                                 'rest of entry
-                                                Col.Add(v, Nothing, Nothing, Nothing)
+                                                Col.Add(v)
                                             Else
                                                 'text detected
                                                 drei = drei & v & ","
@@ -317,7 +317,7 @@ Class MainWindow
                                         Next
                                         ' With fewer than ten fields drei is empty, so Substring
                                         ' throws and the outer Catch ends the whole run.
-                                        Col.Add(drei.Substring(0, drei.Length - 1), Nothing, Nothing, Nothing)
+                                        Col.Add(drei.Substring(0, drei.Length - 1))
                                         ' Collection is 1-based: item 2 is the start, 3 the end,
                                         ' 10 the text.
                                         If Col.Count > 8 Then
