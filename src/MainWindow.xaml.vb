@@ -29,7 +29,7 @@ Class MainWindow
             ' Command() holds only the arguments after the program name, so it is empty for a
             ' plain start. Without arguments, the app folder fills both boxes when it holds any
             ' .ass file. Nothing is converted until Start is pressed.
-            If Command().ToString = "" Then
+            If Command() = "" Then
                 'application  was not started with parameters taking app folder as processdir
                 Dim strfiles() As String = Directory.GetFiles(
                     Directory.GetParent(Assembly.GetExecutingAssembly.Location).ToString)
@@ -42,7 +42,7 @@ Class MainWindow
                 Next
             Else
                 'application  was  started with parameters
-                Dim args As String = Command().ToString
+                Dim args As String = Command()
                 Dim param_source As String = ""
                 Dim param_target As String = ""
                 'searching for /SOURCE=
@@ -280,7 +280,7 @@ Class MainWindow
                                 Dim content_new As String = ""
                                 Dim Col As New Collection
                                 Dim outstring As New Text.StringBuilder
-                                Dim str_nr As String = CStr(0)
+                                Dim str_nr As String = "0"
                                 content = File.ReadAllText(assfile)
                                 ' Lines are split on CRLF only; a file with other line endings is
                                 ' treated as one line.
@@ -426,7 +426,7 @@ Class MainWindow
                                                 'create numbers
                                                 str_nr = CStr(CDbl(str_nr) + 1)
                                                 'fill StringBuilder, add text to build the entry
-                                                outstring.Append(str_nr.ToString & vbCrLf)
+                                                outstring.Append(str_nr & vbCrLf)
                                                 ' str_nr starts at 0 for each file, so numbering
                                                 ' restarts at 1 in every output.
                                                 outstring.Append(str_start & " --> " & str_ende & vbCrLf & str_text & vbCrLf & vbCrLf)
