@@ -212,15 +212,12 @@ Class MainWindow
         'to work with pixels of the used screen generated with .NET framework
         Dim result As Double = wpfpoints
         Try
-            Dim f As Double = 0
             If wpfdirection = "x" Then
-                f = wpfpoints * System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width /
+                result = wpfpoints * System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width /
                     System.Windows.SystemParameters.WorkArea.Width
-                result = f
             Else
-                f = wpfpoints * System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height /
+                result = wpfpoints * System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height /
                     System.Windows.SystemParameters.WorkArea.Height
-                result = f
             End If
         Catch
         End Try
