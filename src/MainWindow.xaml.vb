@@ -296,7 +296,7 @@ Class MainWindow
                                         Dim str_text As String = ""
                                         Col = New Collection
                                         Dim co As Integer = 0
-                                        Dim drei = ""
+                                        Dim text_fields = ""
                                         ' The first nine comma fields are the fixed fields.
                                         ' Everything after them is the text, joined back with
                                         ' commas because the text may contain them. "Dialogue:
@@ -309,12 +309,12 @@ Class MainWindow
                                                 Col.Add(v)
                                             Else
                                                 'text detected
-                                                drei = drei & v & ","
+                                                text_fields = text_fields & v & ","
                                             End If
                                         Next
-                                        ' With fewer than ten fields drei is empty, so Substring
-                                        ' throws and the outer Catch ends the whole run.
-                                        Col.Add(drei.Substring(0, drei.Length - 1))
+                                        ' With fewer than ten fields text_fields is empty, so
+                                        ' Substring throws and the outer Catch ends the whole run.
+                                        Col.Add(text_fields.Substring(0, text_fields.Length - 1))
                                         ' Collection is 1-based: item 2 is the start, 3 the end,
                                         ' 10 the text.
                                         If Col.Count > 8 Then
