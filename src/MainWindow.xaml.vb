@@ -165,20 +165,20 @@ Class MainWindow
 
                 ' Only the first dropped item counts. A file is replaced by its folder, and a
                 ' folder is used as is.
-                Dim k As String = ""
+                Dim dropped_path As String = ""
                 'detect only the first dropped object
-                k = FileList(0)
-                If System.IO.File.Exists(k) Then
+                dropped_path = FileList(0)
+                If System.IO.File.Exists(dropped_path) Then
                     'for every SINGLE file, get the parent directory
-                    k = System.IO.Path.GetDirectoryName(k)
+                    dropped_path = System.IO.Path.GetDirectoryName(dropped_path)
                 End If
                 'source
                 If mx > X1 And mx < X2 Then
                     If my > Y1 And my < Y2 Then
                         ' Dropping on the source box also fills an empty target box.
-                        txt_source.Text = k
+                        txt_source.Text = dropped_path
                         If txt_target.Text = "" Then
-                            txt_target.Text = k
+                            txt_target.Text = dropped_path
                         End If
 
                     End If
@@ -187,7 +187,7 @@ Class MainWindow
                 'target
                 If mx > X3 And mx < X4 Then
                     If my > Y3 And my < Y4 Then
-                        txt_target.Text = k
+                        txt_target.Text = dropped_path
                     End If
                 End If
             End If
